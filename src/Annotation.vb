@@ -751,6 +751,24 @@ Partial Public Class Annotation
   End Function
 
   ''' <summary>
+  ''' Box around all points, minimums floored and maximums ceiled.
+  ''' </summary>
+  Private Function GetBoundingBox() As Rectangle
+    Dim maxX As Integer = -System.Int32.MaxValue
+    Dim maxY As Integer = -System.Int32.MaxValue
+    Dim minX As Integer = System.Int32.MaxValue
+    Dim minY As Integer = System.Int32.MaxValue
+
+    For Each pt As PointF In Points
+      If pt.X > maxX Then maxX = CInt(Math.Ceiling(pt.X))
+      If pt.Y > maxY Then maxY = CInt(Math.Ceiling(pt.Y))
+      If pt.X < minX Then minX = CInt(Math.Floor(pt.X))
+      If pt.Y < minY Then minY = CInt(Math.Floor(pt.Y))
+    Next
+    Return New Rectangle(minX, minY, maxX - minX, maxY - minY)
+  End Function
+
+  ''' <summary>
   ''' Get bounding box
   ''' </summary>
   Private Function GetBoundingBox(ByVal pt1 As PointF, ByVal index As Integer) As Rectangle

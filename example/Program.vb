@@ -22,7 +22,13 @@ Module Program
         Dim tools As New FlowLayoutPanel()
         tools.Dock = DockStyle.Bottom
         tools.AutoSize = True
+        Dim modes As New ComboBox()
+        modes.DropDownStyle = ComboBoxStyle.DropDownList
+        modes.Width = 200
+        modes.DataSource = [Enum].GetValues(GetType(AnnotatedImage.MouseModeType))
+        AddHandler modes.SelectedIndexChanged, Sub() image.MouseMode = CType(modes.SelectedItem, AnnotatedImage.MouseModeType)
         tools.Controls.Add(save)
+        tools.Controls.Add(modes)
 
         Dim form As New Form()
         form.Text = "Brirero.Annotations example"

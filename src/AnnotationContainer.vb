@@ -136,6 +136,7 @@ Public Class AnnotationContainer
         RaiseEvent AnnotationPointCollectionChanged(sender, e)
     End Sub
     Private Sub Annotation_Changed(ByVal sender As Object) Handles _annotations.AnnotationChanged
+        _needCachedObjectsUpdate = True
         RaiseEvent AnnotationChanged(sender)
     End Sub
     Public ReadOnly Property Annotations() As AnnotationCollection
@@ -321,9 +322,8 @@ Public Class AnnotationContainer
         Return bResult
     End Function
     ''' <summary>
-    ''' Rebuilds the combined region only when the collection or a point list has changed.
-    ''' AnnotationChanged alone leaves the flag untouched, so the cached region is kept. _region
-    ''' stays Nothing until at least one annotation yields a region.
+    ''' Rebuilds the combined region only when the collection, a point list or an annotation
+    ''' has changed. _region stays Nothing until at least one annotation yields a region.
     ''' </summary>
     Private Sub UpdateCachedObjects()
         If _needCachedObjectsUpdate Then

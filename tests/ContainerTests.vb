@@ -4,7 +4,7 @@ Imports Brirero.ImageProcessing
 
 Public Class ContainerTests
 
-    ' Two 10 x 10 squares that overlap in 5 x 10 pixels.
+    ' Two 10 x 10 squares that overlap in 5 x 10 pixels; the mode changes once the union is cached.
     <TestCase(Annotation.RegionAddMode.Union, 150)>
     <TestCase(Annotation.RegionAddMode.Intersect, 50)>
     <TestCase(Annotation.RegionAddMode.XorMode, 100)>
@@ -13,8 +13,11 @@ Public Class ContainerTests
         Dim first As Annotation = Square(0, 0, 10)
         Dim second As Annotation = Square(5, 0, 10)
         first.AddMode = Annotation.RegionAddMode.Union
+        second.AddMode = Annotation.RegionAddMode.Union
+        Dim container As AnnotationContainer = Attached(first, second)
+        Assert.That(container.GetArea(), [Is].EqualTo(150))
         second.AddMode = mode
-        Assert.That(Attached(first, second).GetArea(), [Is].EqualTo(area))
+        Assert.That(container.GetArea(), [Is].EqualTo(area))
     End Sub
 
     <Test>

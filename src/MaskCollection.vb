@@ -187,17 +187,18 @@ Public Class MaskCollection
 		Dim objMask As Mask
      Dim factor As Double
 		For Each objMask In Me
-			' Maps the source rectangle from bitmap pixels to mask pixels, using the width
-			' ratio for both axes. A mask 200 wide over a bitmap 100 wide gives factor 2, so
-			' (10,10,50,50) becomes (20,20,100,100).
+			Dim maskRect As Rectangle = srcRect
+			' Maps the source rectangle from bitmap pixels to mask pixels, in a copy for each
+			' mask, using the width ratio for both axes. A mask 200 wide over a bitmap 100 wide
+			' gives factor 2, so (10,10,50,50) becomes (20,20,100,100).
 			If objMask.Bitmap.Width <> bitmap.Width Then
          factor = objMask.Bitmap.Width / bitmap.Width
-         srcRect.X = CInt(Math.Round(srcRect.X * factor))
-         srcRect.Y = CInt(Math.Round(srcRect.Y * factor))
-				srcRect.Width = CInt(Math.Round(srcRect.Width * factor))
-				srcRect.Height = CInt(Math.Round(srcRect.Height * factor))
+         maskRect.X = CInt(Math.Round(srcRect.X * factor))
+         maskRect.Y = CInt(Math.Round(srcRect.Y * factor))
+				maskRect.Width = CInt(Math.Round(srcRect.Width * factor))
+				maskRect.Height = CInt(Math.Round(srcRect.Height * factor))
 			End If
-			objMask.Draw(g, srcRect, dstRect)
+			objMask.Draw(g, maskRect, dstRect)
 		Next
 	End Sub
 

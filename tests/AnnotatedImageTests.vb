@@ -58,6 +58,20 @@ Public Class AnnotatedImageTests
                                          AnnotatedImageChangedEventArgs.PropertyType.DisplayZoom, AnnotatedImageChangedEventArgs.PropertyType.DisplayOffset}))
     End Sub
 
+    <Test>
+    Public Sub MasksWiderThanTheImageAreEachScaledToIt()
+        Dim bitmapFile As String = TempPath(".png")
+        WriteWhiteImage(bitmapFile)
+        Dim control As New AnnotatedImage()
+        control.Size = New Size(40, 30)
+        control.BitmapUri = New Uri(bitmapFile)
+        control.Masks.Add(New Region(New Rectangle(20, 20, 20, 20)), 80, 60, Color.Red, "r")
+        control.Masks.Add(New Region(New Rectangle(20, 20, 20, 20)), 80, 60, Color.Blue, "b")
+        control.Masks("b").SetColorMapTransparency(255)
+        AssertPainted(control, 15, 15, Color.Blue)
+        AssertPainted(control, 7, 7, Color.White)
+    End Sub
+
     ''' <summary>
     ''' Saves a container to the URI, loads it into a second control and compares; then saves
     ''' that control with no containers.

@@ -256,8 +256,9 @@ Public Class AnnotationContainerCollection
          oXmlTextWriter.WriteEndDocument()
          oXmlTextWriter.Close()
          If Not oUri.IsFile Then
-           ' Requesting the response sends the upload body to the server.
-           oHTTPRequest.GetResponse()
+           ' Requesting the response sends the upload body to the server; closing it frees
+           ' the connection for the next request.
+           oHTTPRequest.GetResponse().Close()
          End If
        Else
          If oUri.IsFile Then

@@ -42,6 +42,17 @@ Public Class ServerTests
     End Sub
 
     <Test>
+    Public Sub ThreeSavesInARowAllArrive()
+        Dim control As New AnnotatedImage()
+        control.AnnotationUri = New Uri(_prefix & "notes.svg")
+        For Each key As String In {"a", "b", "c"}
+            control.AnnotationContainers.Add(New AnnotationContainer(), key)
+            control.SaveAnnotations()
+        Next
+        Assert.That(File.ReadAllText(Path.Combine(_folder, "notes.svg")), Does.Contain("<g id=""c"""))
+    End Sub
+
+    <Test>
     Public Sub ShowsAnImageFromTheServer()
         AnnotatedImageTests.WriteWhiteImage(Path.Combine(_folder, "photo.png"))
         Dim control As New AnnotatedImage()

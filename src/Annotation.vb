@@ -253,7 +253,7 @@ Partial Public Class Annotation
     End With
     Select Case e.Type
       Case CollectionChangedEventArgs.EventType.Cleared
-      Case CollectionChangedEventArgs.EventType.ItemSet, CollectionChangedEventArgs.EventType.ItemRemoving
+      Case CollectionChangedEventArgs.EventType.ItemSet, CollectionChangedEventArgs.EventType.ItemRemoved
         If e.Type = CollectionChangedEventArgs.EventType.ItemRemoved And _
         _selectedPointIndex >= _points.Count Then
           _selectedPointIndex = _points.Count - 1

@@ -336,7 +336,7 @@ Public Class AnnotationContainerCollection
      For Each container In Me
        container.Draw(g, zoom)
      Next
-		g.Transform.Reset()
+		g.ResetTransform()
 	End Sub
 
 #End Region

@@ -1,5 +1,6 @@
 Imports System.Collections.Generic
 Imports System.IO
+Imports System.Windows.Forms
 
 Public Class AnnotatedImageTests
 
@@ -70,6 +71,27 @@ Public Class AnnotatedImageTests
         control.Masks("b").SetColorMapTransparency(255)
         AssertPainted(control, 15, 15, Color.Blue)
         AssertPainted(control, 7, 7, Color.White)
+    End Sub
+
+    ''' <summary>
+    ''' Paints a lime square at client (60, 5) after the image, masks and annotations.
+    ''' </summary>
+    Private Class OverpaintedImage
+        Inherits AnnotatedImage
+
+        Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
+            MyBase.OnPaint(e)
+            e.Graphics.FillRectangle(Brushes.Lime, 60, 5, 4, 4)
+        End Sub
+    End Class
+
+    <Test>
+    Public Sub PaintingAfterTheControlKeepsClientCoordinates()
+        Dim control As New OverpaintedImage()
+        control.Size = New Size(80, 60)
+        control.DisplayZoom = 2
+        control.DisplayOffset = New Point(10, 0)
+        AssertPainted(control, 61, 6, Color.Lime)
     End Sub
 
     ''' <summary>

@@ -214,11 +214,13 @@ Public Class AnnotationContainerCollection
 		End If
 		' The XPath has no namespace, so only g elements directly under an svg root without a
 		' default namespace match. Save writes no namespace, so its own output loads back.
+		' Each group needs an id attribute, which becomes its key; an annotation group may take
+		' its polyline's instead. A document with a group lacking it fails to load.
+		If oXmlDocument.SelectNodes("/svg/g[not(@id)] | /svg/g/g[not(@id) and not(polyline/@id)]").Count > 0 Then Return False
 		oXmlNodeList = oXmlDocument.SelectNodes("/svg/g")
 		For Each oXmlNode In oXmlNodeList
 			Dim container As AnnotationContainer = AnnotationContainer.FromXML(oXmlNode)
-			' Each group needs an id attribute, which becomes its key. With duplicate ids the
-			' last group wins, because Add replaces the key.
+			' With duplicate ids the last group wins, because Add replaces the key.
 			Dim key As String = oXmlNode.Attributes.GetNamedItem("id").Value
 			Add(container, key)
 		Next

@@ -124,6 +124,18 @@ Public Class AnnotatedImageTests
         Assert.That(File.Exists(annotationFile), [Is].False)
     End Sub
 
+    ' A container group after a whole one, and an annotation group with no id of its own or of
+    ' its polyline.
+    <TestCase("<svg><g id=""c"" fill=""#FF0000"" fill-opacity=""0""/><g fill=""#FF0000"" fill-opacity=""0""/></svg>")>
+    <TestCase("<svg><g id=""c"" fill=""#FF0000"" fill-opacity=""0""><g><polyline stroke=""#0000FF"" stroke-width=""3"" points=""5,5,35,5""/></g></g></svg>")>
+    Public Sub AGroupWithoutIdLoadsNoContainers(ByVal svg As String)
+        Dim annotationFile As String = TempPath(".svg")
+        File.WriteAllText(annotationFile, svg)
+        Dim control As New AnnotatedImage()
+        control.AnnotationUri = New Uri(annotationFile)
+        Assert.That(control.AnnotationContainers.Count, [Is].EqualTo(0))
+    End Sub
+
     <Test>
     Public Sub MissingAnnotationFileLeavesNoContainers()
         Dim control As New AnnotatedImage()

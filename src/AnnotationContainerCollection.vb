@@ -116,8 +116,8 @@ Public Class AnnotationContainerCollection
 				Dim colors As ColorPalette = bitmap.Palette
 				Dim index As Integer
 				Dim extractedBitmap As Bitmap
-				' The loop reads 256 palette entries, so the palette must hold that many.
-				For index = 0 To 255
+				' The loop reads every palette entry; a GIF's palette, for one, may hold fewer than 256.
+				For index = 0 To colors.Entries.Length - 1
 					If colors.Entries(index).A <> 0 Then
 						extractedBitmap = Brirero.ImageProcessing.Image8.Extract(bitmap, CShort(index))
 						If Brirero.ImageProcessing.Image1.CountPixels(extractedBitmap) > 1 Then

@@ -1,4 +1,5 @@
 Imports System.Drawing.Imaging
+Imports System.IO
 Imports System.Runtime.InteropServices
 Imports Brirero.ImageProcessing
 
@@ -76,6 +77,20 @@ Public Class ContainerTests
         Assert.That(containers("mask2").Annotations.Count, [Is].EqualTo(1))
         containers.Add(Image1.FromRegion(New Region(New Rectangle(1, 1, 3, 3)), 10, 10, Color.Red), 1, "single")
         Assert.That(containers.KeyExists("single"), [Is].True)
+    End Sub
+
+    <Test>
+    Public Sub IndexedImageWithAShortPaletteGivesItsContainers()
+        ' A 16-colour image saved as GIF loads as 8 bpp with 16 palette entries.
+        Dim gif As New MemoryStream()
+        Using sixteenColours As New Bitmap(20, 10, PixelFormat.Format4bppIndexed)
+            sixteenColours.Save(gif, ImageFormat.Gif)
+        End Using
+        Dim image As New Bitmap(gif)
+        Assert.That(image.Palette.Entries.Length, [Is].EqualTo(16))
+        Dim containers As New AnnotationContainerCollection(New AnnotatedImage())
+        containers.Add(image, 1, "mask")
+        Assert.That(containers.KeyExists("mask0"), [Is].True)
     End Sub
 
     <Test>

@@ -432,6 +432,7 @@ Partial Public Class Annotation
 
   Protected Sub Dispose(ByVal disposing As Boolean)
     If Not _region Is Nothing Then _region.Dispose()
+    _path.Dispose()
   End Sub
 
 
@@ -481,7 +482,9 @@ Partial Public Class Annotation
 
       pn = New Pen(Color.Black, Math.Max(widthPen, widthDrag))
 
-      Return Path.IsOutlineVisible(pt, pn)
+      Dim hit As Boolean = Path.IsOutlineVisible(pt, pn)
+      pn.Dispose()
+      Return hit
 
     ElseIf Points.Count = 1 Then
       If IsPointVisible(pt) > NO_POINT Then Return True
@@ -681,6 +684,7 @@ Partial Public Class Annotation
 
   Private Sub UpdateCachedRegion()
     If Me.needRegionUpdate Then
+      If Not _region Is Nothing Then _region.Dispose()
       _region = Me.CreateRegion()
       Me.needRegionUpdate = False
     End If
@@ -688,6 +692,7 @@ Partial Public Class Annotation
 
   Private Sub UpdateCachedPath()
     If Me.needPathUpdate Then
+      _path.Dispose()
       _path = Me.CreateGraphicsPath()
       Me.needPathUpdate = False
     End If

@@ -186,14 +186,14 @@ Public Class AnnotationContainerCollection
 		If oUri.IsFile = True Then
 			If File.Exists(oUri.LocalPath) Then
 				Try
-					Dim oStreamReader As New StreamReader(oUri.LocalPath)
-					Dim oXmlTextReader As New XmlTextReader(oStreamReader)
-					' With no resolver, the SVG DTD named in the doctype and any external
-					' entities are never fetched.
-					oXmlTextReader.XmlResolver = Nothing
-					oXmlDocument.XmlResolver = Nothing
-					oXmlDocument.Load(oXmlTextReader)
-					oStreamReader.Close()
+					Using oStreamReader As New StreamReader(oUri.LocalPath)
+						Dim oXmlTextReader As New XmlTextReader(oStreamReader)
+						' With no resolver, the SVG DTD named in the doctype and any external
+						' entities are never fetched.
+						oXmlTextReader.XmlResolver = Nothing
+						oXmlDocument.XmlResolver = Nothing
+						oXmlDocument.Load(oXmlTextReader)
+					End Using
 				Catch e As Exception
 					Return False
 				End Try
@@ -204,10 +204,10 @@ Public Class AnnotationContainerCollection
 			Try
 				' Anything that is not a file URI is downloaded over HTTP with the session ID.
 				' The shorter overload passes an empty ID.
-				Dim oStream As Stream = SystemUtil.GetHTTPDownloadStream(oUri, sessionID)
-				oXmlDocument.XmlResolver = Nothing
-				oXmlDocument.Load(oStream)
-				oStream.Close()
+				Using oStream As Stream = SystemUtil.GetHTTPDownloadStream(oUri, sessionID)
+					oXmlDocument.XmlResolver = Nothing
+					oXmlDocument.Load(oStream)
+				End Using
 			Catch e As Exception
 				Return False
 			End Try

@@ -369,14 +369,14 @@ Partial Public Class Annotation
     SVG.WriteStartElement("g")
     SVG.WriteAttributeString("id", Key)
     Dim pt As PointF
-    Dim XMPath As String = "M" & Key 'adds a 'M' to avoid errors while processing the XML (cannot start with a digit)
+    Dim markerId As String = "M" & Key 'adds a 'M' to avoid errors while processing the XML (cannot start with a digit)
 
     'Write line attributes
     Dim s As String
     If PointSize > 0 Then
       SVG.WriteStartElement("defs")
       SVG.WriteStartElement("Marker")
-      SVG.WriteAttributeString("id", XMPath)
+      SVG.WriteAttributeString("id", markerId)
       SVG.WriteAttributeString("markerUnits", "strokeWidth")
       SVG.WriteAttributeString("orient", "auto")
       SVG.WriteAttributeString("marker-height", CStr(PointSize))
@@ -402,7 +402,7 @@ Partial Public Class Annotation
     SVG.WriteStartElement("polyline")
     SVG.WriteAttributeString("stroke", Util.ColorToWebColor(Color))
     SVG.WriteAttributeString("stroke-width", CStr(LineWidth))
-    If PointSize > 0 Then SVG.WriteAttributeString("marker", "url(#" & XMPath & ")")
+    If PointSize > 0 Then SVG.WriteAttributeString("marker", "url(#" & markerId & ")")
     s = ""
     ' Points are written as "x,y,x,y" with a trailing comma that is trimmed below. This is the
     ' flat comma list FromXML splits back into pairs.
@@ -514,9 +514,9 @@ Partial Public Class Annotation
 
     ' The square is at least 5 wide. For example, PointSize 3 at zoom 2 gives 6 when sizes
     ' follow zoom. With constant sizes it gives max(3, 2.5) = 3.
-    Dim eux As Single = CSng(Math.Max(curDia, MIN_SELECTION_SIZE) / 2)
-    Dim dia As Single = 2 * eux
-    Dim rect As New RectangleF(pt.X - eux, pt.Y - eux, dia, dia)
+    Dim halfDia As Single = CSng(Math.Max(curDia, MIN_SELECTION_SIZE) / 2)
+    Dim dia As Single = 2 * halfDia
+    Dim rect As New RectangleF(pt.X - halfDia, pt.Y - halfDia, dia, dia)
     Dim i As Integer
     For i = 0 To Points.Count - 1
       If rect.Contains(Points(i)) Then Return i
@@ -618,22 +618,22 @@ Partial Public Class Annotation
         pen.Color = Color.Black
         g.DrawPath(pen, path)
       End If
-      Dim pathEmphasize2 As New GraphicsPath
+      Dim pathEmphasize As New GraphicsPath
       If _points.Count > 1 Then
         Dim pts() As PointF = path.PathPoints
         ' When the points are closed, the last path point is left out of the marker squares.
         If _points.IsClosed Then
           ReDim Preserve pts(UBound(pts) - 1)
         End If
-        pathEmphasize2.AddRectangles(Util.PointToRectangle(pts, drawUnit * Me._pointSize))
+        pathEmphasize.AddRectangles(Util.PointToRectangle(pts, drawUnit * Me._pointSize))
       Else
-        pathEmphasize2.AddRectangle(Util.PointToRectangle(pointInPath, drawUnit * Me._pointSize))
+        pathEmphasize.AddRectangle(Util.PointToRectangle(pointInPath, drawUnit * Me._pointSize))
       End If
       Dim sText As String = Me._text
       If sText IsNot Nothing AndAlso sText.Length > 0 Then
         If containerText IsNot Nothing AndAlso containerText.Length > 0 Then sText = containerText & ":" & _text
         fontSize = Math.Max((Me._fontSize + 4) * drawUnit, 12 / zoom)
-        pathEmphasize2.AddString(sText, FontFamily.GenericSansSerif, _
+        pathEmphasize.AddString(sText, FontFamily.GenericSansSerif, _
         FontStyle.Bold, CSng(fontSize), New PointF( _
          CSng(pointInPath.X + ANNOTATION_TEXT_OFFSET), CSng(pointInPath.Y + ANNOTATION_TEXT_OFFSET)), StringFormat.GenericDefault)
       End If
@@ -643,9 +643,9 @@ Partial Public Class Annotation
       br = New SolidBrush(Color.White)
       pen.DashStyle = Drawing2D.DashStyle.Solid
       pen.Width = Math.Min(2 * drawUnit, 1 / zoom)
-      g.DrawPath(pen, pathEmphasize2)
-      g.FillPath(br, pathEmphasize2)
-      pathEmphasize2.Dispose()
+      g.DrawPath(pen, pathEmphasize)
+      g.FillPath(br, pathEmphasize)
+      pathEmphasize.Dispose()
       br.Dispose()
       pen.Dispose()
     End If

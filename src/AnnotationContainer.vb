@@ -363,11 +363,11 @@ Public Class AnnotationContainer
         End If
     End Sub
     Private Function StandAlone() As Boolean
-        Dim bSATuning As Boolean = True
+        Dim bStandAlone As Boolean = True
         If Not _annotatedImage Is Nothing Then
-            bSATuning = False
+            bStandAlone = False
         End If
-        Return bSATuning
+        Return bStandAlone
     End Function
     Public Delegate Sub ChangedEventHandler(ByVal sender As Object)
     Public Delegate Sub AnnotationChangedEventHandler(ByVal sender As Object)

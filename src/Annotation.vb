@@ -465,7 +465,7 @@ Partial Public Class Annotation
       Dim pn As Pen
 
       Dim widthPen As Single = LineWidth       'Width in pixels
-      Dim widthDrag As Single = 3.0F        'Width in pixels
+      Dim widthDrag As Single = ANNOTATION_MIN_SELECTION_WIDTH        'Width in pixels
 
       ' When the line width follows zoom, the pen is scaled up. When it is kept constant on
       ' screen, the drag band is scaled down instead, so it stays 3 screen pixels at zoom 2 (1.5

@@ -514,7 +514,7 @@ Partial Public Class Annotation
 
     ' The square is at least 5 wide. For example, PointSize 3 at zoom 2 gives 6 when sizes
     ' follow zoom. With constant sizes it gives max(3, 2.5) = 3.
-    Dim halfDia As Single = CSng(Math.Max(curDia, MIN_SELECTION_SIZE) / 2)
+    Dim halfDia As Single = Math.Max(curDia, MIN_SELECTION_SIZE) / 2
     Dim dia As Single = 2 * halfDia
     Dim rect As New RectangleF(pt.X - halfDia, pt.Y - halfDia, dia, dia)
     Dim i As Integer
@@ -634,8 +634,8 @@ Partial Public Class Annotation
         If containerText IsNot Nothing AndAlso containerText.Length > 0 Then sText = containerText & ":" & _text
         fontSize = Math.Max((Me._fontSize + 4) * drawUnit, 12 / zoom)
         pathEmphasize.AddString(sText, FontFamily.GenericSansSerif, _
-        FontStyle.Bold, CSng(fontSize), New PointF( _
-         CSng(pointInPath.X + ANNOTATION_TEXT_OFFSET), CSng(pointInPath.Y + ANNOTATION_TEXT_OFFSET)), StringFormat.GenericDefault)
+        FontStyle.Bold, fontSize, New PointF( _
+         pointInPath.X + ANNOTATION_TEXT_OFFSET, pointInPath.Y + ANNOTATION_TEXT_OFFSET), StringFormat.GenericDefault)
       End If
 
       ' Markers and label outlines are stroked and then filled white, so they stand out on any
@@ -674,7 +674,7 @@ Partial Public Class Annotation
     If _ImageDimensions Then
       Return 1
     Else
-      Return CSng(1 / zoom)
+      Return 1 / zoom
     End If
   End Function
 

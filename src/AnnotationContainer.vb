@@ -61,7 +61,7 @@ Public Class AnnotationContainer
         Dim alpha As Integer
         ' Opacity is read with the invariant culture and mapped to 0..255. For example, 0.25
         ' gives 63.75, which rounds to 64.
-        alpha = CInt(Math.Round(CSng(Single.Parse(node.Attributes.GetNamedItem("fill-opacity").Value, format) * 255)))
+        alpha = CInt(Math.Round(Single.Parse(node.Attributes.GetNamedItem("fill-opacity").Value, format) * 255))
 
         Dim container As New AnnotationContainer()
         ' An opacity of 0 marks a hidden region rather than a transparent colour. The colour

@@ -324,12 +324,10 @@ Partial Public Class Annotation
 
     polyline = node.SelectSingleNode("polyline")
     If polyline IsNot Nothing Then
-      Dim c As Color
       Dim pointsNode As XmlNode
       ' The polyline must carry stroke-width and stroke attributes for the same reason.
       Dim sLineWidth As String = polyline.Attributes.GetNamedItem("stroke-width").Value
-      c = Util.WebColorToColor(polyline.Attributes.GetNamedItem("stroke").Value)
-      ann.Color = c
+      ann.Color = Util.WebColorToColor(polyline.Attributes.GetNamedItem("stroke").Value)
       ann.LineWidth = CInt(sLineWidth)
 
       'Points
@@ -568,10 +566,9 @@ Partial Public Class Annotation
     Dim pointInPath As PointF
 
     If _points.Count = 1 Then
-      Dim pointInList As PointF = _points(0)
-      pointInPath = New PointF(pointInList.X, _points(0).Y)
+      pointInPath = _points(0)
     Else
-      pointInPath = New PointF(path.PathPoints(0).X, path.PathPoints(0).Y)
+      pointInPath = path.PathPoints(0)
     End If
 
     drawUnit = Me.GetDrawUnit(zoom)
@@ -809,8 +806,7 @@ Partial Public Class Annotation
     If pt2.X < minX Then minX = CInt(Math.Floor(pt2.X))
     If pt2.Y < minY Then minY = CInt(Math.Floor(pt2.Y))
 
-    Dim rct As New Rectangle(minX, minY, maxX - minX, maxY - minY)
-    Return rct
+    Return New Rectangle(minX, minY, maxX - minX, maxY - minY)
   End Function
 
   Private Function GetBoundingBox(ByVal pt1 As PointF, ByVal pt2 As PointF, ByVal pt3 As PointF) As Rectangle
@@ -832,8 +828,7 @@ Partial Public Class Annotation
     If pt3.Y > maxY Then maxY = CInt(Math.Ceiling(pt3.Y))
     If pt3.X < minX Then minX = CInt(Math.Floor(pt3.X))
     If pt3.Y < minY Then minY = CInt(Math.Floor(pt3.Y))
-    Dim rct As New Rectangle(minX, minY, maxX - minX, maxY - minY)
-    Return rct
+    Return New Rectangle(minX, minY, maxX - minX, maxY - minY)
   End Function
 
   Private Function GetBoundingBox(ByVal pt1 As PointF, ByVal pt2 As PointF, ByVal pt3 As PointF, ByVal pt4 As PointF) As Rectangle
@@ -859,8 +854,7 @@ Partial Public Class Annotation
     If pt4.Y > maxY Then maxY = CInt(Math.Ceiling(pt4.Y))
     If pt4.X < minX Then minX = CInt(Math.Floor(pt4.X))
     If pt4.Y < minY Then minY = CInt(Math.Floor(pt4.Y))
-    Dim rct As New Rectangle(minX, minY, maxX - minX, maxY - minY)
-    Return rct
+    Return New Rectangle(minX, minY, maxX - minX, maxY - minY)
   End Function
 
 #End Region

@@ -777,12 +777,12 @@ Partial Public Class Annotation
     ' Grows the box around point index so it also covers pt1. For example, box (10,10,5,5) with
     ' pt1 (20.3, 8) becomes (10, 8, 11, 7).
     Dim rect As Rectangle = GetBoundingBox(index)
-    Dim n As Integer = rect.Right
-    Dim m As Integer = rect.Bottom
+    Dim right As Integer = rect.Right
+    Dim bottom As Integer = rect.Bottom
     rect.X = CInt(Math.Floor(Math.Min(rect.X, pt1.X)))
     rect.Y = CInt(Math.Floor(Math.Min(rect.Y, pt1.Y)))
-    rect.Width = CInt(Math.Ceiling(Math.Max(n - rect.X, pt1.X - rect.X)))
-    rect.Height = CInt(Math.Ceiling(Math.Max(m - rect.Y, pt1.Y - rect.Y)))
+    rect.Width = CInt(Math.Ceiling(Math.Max(right - rect.X, pt1.X - rect.X)))
+    rect.Height = CInt(Math.Ceiling(Math.Max(bottom - rect.Y, pt1.Y - rect.Y)))
 
     Return rect
   End Function
